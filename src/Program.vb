@@ -577,7 +577,6 @@ Module Program
                 Else
 
                     ' We want to delete talks only within the start and end date range
-                    strEndDate = strStartDate
 
                 End If
 
