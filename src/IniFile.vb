@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Text
-
 Namespace Ini
 
     ' Reads and writes the values of an INI file as the Windows profile functions do, in managed code:
