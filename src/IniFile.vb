@@ -15,7 +15,7 @@ Namespace Ini
 
             Dim oEncoding As Encoding = Nothing
             Dim listLines As List(Of String) = ReadLines(oEncoding)
-            Dim iLine As Integer = FindKey(listLines, strSection, strKey)
+            Dim iLine As Integer = FindKey(listLines, FindSection(listLines, strSection), strKey)
 
             If (iLine < 0) Then
                 Return strDefault
@@ -51,12 +51,12 @@ Namespace Ini
             Dim oEncoding As Encoding = Nothing
             Dim listLines As List(Of String) = ReadLines(oEncoding)
             Dim strEntry As String = strKey & "=" & strValue
-            Dim iLine As Integer = FindKey(listLines, strSection, strKey)
+            Dim iSection As Integer = FindSection(listLines, strSection)
+            Dim iLine As Integer = FindKey(listLines, iSection, strKey)
 
             If (iLine >= 0) Then
                 listLines(iLine) = strEntry
             Else
-                Dim iSection As Integer = FindSection(listLines, strSection)
                 If (iSection < 0) Then
                     listLines.Add("[" & strSection & "]")
                     listLines.Add(strEntry)
@@ -114,10 +114,8 @@ Namespace Ini
 
         End Function
 
-        ' The line of the key in the section, or -1
-        Private Shared Function FindKey(listLines As List(Of String), strSection As String, strKey As String) As Integer
-
-            Dim iSection As Integer = FindSection(listLines, strSection)
+        ' The line of the key in the section that starts at line iSection (-1 for none), or -1
+        Private Shared Function FindKey(listLines As List(Of String), iSection As Integer, strKey As String) As Integer
 
             If (iSection >= 0) Then
                 For iLine As Integer = iSection + 1 To listLines.Count - 1
