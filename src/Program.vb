@@ -631,7 +631,7 @@ Module Program
                     Dim sEvent As My_GoogleEvent = CreateEventSRR(iMeeting, sEventSettings, m_oIni, bCreated)
 
                     If (bCreated) Then
-                        If (sEventSettings.bIndividualEvents) Then
+                        If (sEventSettings.bIndividualEvents And Not sEvent.bSpecialEvent) Then
                             For Each strTitle As String In sEvent.listStrEventDetails
                                 sEvent.strTitle = strTitle
                                 sEvent.strEventDetails = strTitle
@@ -906,6 +906,14 @@ Module Program
 
         oCalendarEvents = oEventRequest.Execute()
 
+        ' The events come a page at a time: gather those of every page
+        While (oCalendarEvents.NextPageToken IsNot Nothing)
+            oEventRequest.PageToken = oCalendarEvents.NextPageToken
+            Dim oNextPage As Events = oEventRequest.Execute()
+            oNextPage.Items = oCalendarEvents.Items.Concat(oNextPage.Items).ToList()
+            oCalendarEvents = oNextPage
+        End While
+
         Dim strMethod As String = ""
         If (strTag1 = kTagHomeTalk) Then
             strMethod = "DeleteHome"
@@ -969,7 +977,7 @@ Module Program
                 Dim endDate As New EventDateTime()
 
                 startDate.Date = sEvent.strDate
-                endDate.Date = sEvent.strDate
+                endDate.Date = Format(CDate(sEvent.strDate).AddDays(1), "yyyy-MM-dd")    ' The end date is exclusive
                 oCalendarEvent.Start = startDate
                 oCalendarEvent.End = endDate
 
@@ -984,9 +992,9 @@ Module Program
                 If (sEvent.bCreateSpecialEvent) Then
 
                     strStartDateTime &= sEvent.strEventStartTime
-                    dtStartDate = Date.ParseExact(strStartDateTime, kDateTimeFormat, Nothing)
+                    dtStartDate = Date.ParseExact(strStartDateTime, kDateTimeFormat, Globalization.CultureInfo.InvariantCulture)
                     strEndDateTime &= sEvent.strEventFinishTime
-                    dtEndDate = Date.ParseExact(strEndDateTime, kDateTimeFormat, Nothing)
+                    dtEndDate = Date.ParseExact(strEndDateTime, kDateTimeFormat, Globalization.CultureInfo.InvariantCulture)
 
                 Else
 
@@ -994,7 +1002,7 @@ Module Program
                         strStartDateTime &= sEvent.strTime
                     End If
 
-                    dtStartDate = Date.ParseExact(strStartDateTime, kDateTimeFormat, Nothing)
+                    dtStartDate = Date.ParseExact(strStartDateTime, kDateTimeFormat, Globalization.CultureInfo.InvariantCulture)
                     dtEndDate = dtStartDate.AddMinutes(Convert.ToDouble(sEvent.iMeetingDuration))
 
                 End If
@@ -1116,6 +1124,10 @@ Module Program
     ' This is the callback for a batched delete operation
     Public Sub OnEventDelete(content As [Event], err As RequestError, index As Integer, message As HttpResponseMessage)
 
+        If (err IsNot Nothing) Then
+            Throw New Exception(err.ToString())
+        End If
+
         If (m_bProgressMonitoring) Then
             Dim iPercent As Integer = CalculatePercent(index, m_iProgressMax)
             If (iPercent >= (m_iProgressPercent + 5) Or iPercent = 100 Or m_iProgressPercent = 0) Then
@@ -1128,6 +1140,10 @@ Module Program
 
     ' This is the callback for a batched insert operation
     Public Sub OnEventInsert(content As [Event], err As RequestError, index As Integer, message As HttpResponseMessage)
+
+        If (err IsNot Nothing) Then
+            Throw New Exception(err.ToString())
+        End If
 
         If (m_bProgressMonitoring) Then
             Dim iPercent As Integer = CalculatePercent(index, m_iProgressMax)

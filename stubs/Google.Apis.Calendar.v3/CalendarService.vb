@@ -217,6 +217,10 @@ Namespace Google.Apis.Calendar.v3
             <RequestParameter("sharedExtendedProperty", RequestParameterType.Query)>
             Public Property SharedExtendedProperty As Repeatable(Of String)
 
+            ' Token specifying which result page to return
+            <RequestParameter("pageToken", RequestParameterType.Query)>
+            Public Property PageToken As String
+
             Public Property TimeMaxDateTimeOffset As DateTimeOffset?
                 Get
                     Return Utilities.GetDateTimeOffsetFromString(TimeMaxRaw)
@@ -242,6 +246,7 @@ Namespace Google.Apis.Calendar.v3
                 AddParameter("singleEvents", "query")
                 AddParameter("orderBy", "query")
                 AddParameter("sharedExtendedProperty", "query")
+                AddParameter("pageToken", "query")
             End Sub
         End Class
     End Class

@@ -22,6 +22,9 @@ Namespace Google.Apis.Calendar.v3.Data
     Public Class Events
         <JsonProperty("items")>
         Public Property Items As IList(Of [Event])
+        ' Token used to access the next page of this result; none when it is the last page
+        <JsonProperty("nextPageToken")>
+        Public Property NextPageToken As String
     End Class
 
     Public Class [Event]

@@ -40,6 +40,7 @@ Public Class StandInServer
     Private Const kCalendarHost As String = "www.googleapis.com"
     Private Const kOAuthHost As String = "oauth2.googleapis.com"
     Private Const kTokenFile As String = "Google.Apis.Auth.OAuth2.Responses.TokenResponse-user"
+    Private Const kPageSize As Integer = 250      ' Events a page of the events list holds, as Google's default
 
     Private Structure Reply
         Public iStatus As Integer
@@ -341,6 +342,9 @@ Public Class StandInServer
 
         If (astrPath.Length = 6 AndAlso strMethod = "POST") Then
             Dim oEvent As JsonObject = JsonNode.Parse(strBody).AsObject()
+            If (EventEnd(oEvent) <= EventStart(oEvent)) Then
+                Return ErrorReply(400, "The specified time range is empty.")
+            End If
             oEvent("kind") = "calendar#event"
             oEvent("id") = Guid.NewGuid().ToString("N")
             oEvent("status") = "confirmed"
@@ -361,7 +365,13 @@ Public Class StandInServer
                 listFound = listFound.OrderBy(Function(e) EventStart(e))
             End If
 
-            Return JsonReply(200, New JsonObject From {{"kind", "calendar#events"}, {"items", New JsonArray(listFound.Select(Function(e) e.DeepClone()).ToArray())}})
+            ' One page of them; the page token is the number of events on the pages before
+            Dim iFirst As Integer = If(oQuery("pageToken") Is Nothing, 0, CInt(oQuery("pageToken")))
+            Dim oReply As New JsonObject From {{"kind", "calendar#events"}, {"items", New JsonArray(listFound.Skip(iFirst).Take(kPageSize).Select(Function(e) e.DeepClone()).ToArray())}}
+            If (listFound.Count() > iFirst + kPageSize) Then
+                oReply("nextPageToken") = CStr(iFirst + kPageSize)
+            End If
+            Return JsonReply(200, oReply)
         End If
 
         Return ErrorReply(404, "Not Found")
@@ -380,13 +390,9 @@ Public Class StandInServer
         Return EventTime(oEvent("start"))
     End Function
 
-    ' An all-day event lasts at least its first day
+    ' The end is exclusive: an all-day event ends at the start of the day after its last
     Private Shared Function EventEnd(oEvent As JsonNode) As DateTimeOffset
-        Dim dtEnd As DateTimeOffset = EventTime(oEvent("end"))
-        If (oEvent("end")("date") IsNot Nothing AndAlso dtEnd <= EventStart(oEvent)) Then
-            Return EventStart(oEvent).AddDays(1)
-        End If
-        Return dtEnd
+        Return EventTime(oEvent("end"))
     End Function
 
     Private Shared Function NewSecret(strPrefix As String) As String

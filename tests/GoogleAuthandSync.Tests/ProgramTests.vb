@@ -113,6 +113,7 @@ Public Class ProgramTests
         Assert.Equal("2027-01-06T20:45:00Z", CStr(lstEvents(0)("end")("dateTime")))
         Assert.Equal(30, CInt(lstEvents(0)("reminders")("overrides")(0)("minutes")))
         Assert.Equal("2027-01-16", CStr(lstEvents(3)("start")("date")))
+        Assert.Equal("2027-01-17", CStr(lstEvents(3)("end")("date")))
         Assert.Equal(1440, CInt(lstEvents(3)("reminders")("overrides")(0)("minutes")))
     End Sub
 
@@ -169,8 +170,10 @@ Public Class ProgramTests
     <Fact>
     Public Sub DeleteFutureDatesRemovesTalksPastTheRange()
         Dim dtToday As DateTimeOffset = DateTimeOffset.UtcNow.Date
-        m_Runner.Seed(kTalks, NewEvent("past talk", dtToday.AddDays(-10).ToString("o"), "PTS_HomeTalkEntry"),
-                      NewEvent("future away talk", dtToday.AddDays(100).ToString("o"), "PTS_AwayTalkEntry", "Westside"))
+        ' More future talks than one page of the events list holds
+        Dim aoWeekly As IEnumerable(Of JsonObject) = Enumerable.Range(1, 300).Select(Function(i) NewEvent("weekly talk", dtToday.AddDays(7 * i).ToString("o"), "PTS_HomeTalkEntry"))
+        m_Runner.Seed(kTalks, {NewEvent("past talk", dtToday.AddDays(-10).ToString("o"), "PTS_HomeTalkEntry"),
+                      NewEvent("future away talk", dtToday.AddDays(100).ToString("o"), "PTS_AwayTalkEntry", "Westside")}.Concat(aoWeekly).ToArray())
 
         Assert.Equal(0, m_Runner.Run(Log(), "/addtocalendar[" & m_Runner.Input("talks.ini", "DeleteFutureDates=0", "DeleteFutureDates=1") & "]"))
 
@@ -193,7 +196,7 @@ Public Class ProgramTests
 
         Assert.Equal(0, m_Runner.Run(Log(), "/addtocalendar[" & m_Runner.Input("assignments.ini", "IndividualEvents=0", "IndividualEvents=1") & "]"))
 
-        Assert.Equal({"Attendant: Mark White", "Microphones: Luke Black", "Attendant: Paul Grey", "Microphones: Adam Stone"}, m_Runner.Summaries(kHome))
+        Assert.Equal({"Attendant: Mark White", "Microphones: Luke Black", "Attendant: Paul Grey", "Microphones: Adam Stone", "Circuit assembly"}, m_Runner.Summaries(kHome))
         Assert.Equal("Attendant: Mark White", CStr(m_Runner.Events(kHome)(0)("description")))
     End Sub
 
