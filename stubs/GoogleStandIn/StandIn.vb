@@ -366,9 +366,10 @@ Public Class StandInServer
             End If
 
             ' One page of them; the page token is the number of events on the pages before
+            Dim listAll As List(Of JsonNode) = listFound.ToList()
             Dim iFirst As Integer = If(oQuery("pageToken") Is Nothing, 0, CInt(oQuery("pageToken")))
-            Dim oReply As New JsonObject From {{"kind", "calendar#events"}, {"items", New JsonArray(listFound.Skip(iFirst).Take(kPageSize).Select(Function(e) e.DeepClone()).ToArray())}}
-            If (listFound.Count() > iFirst + kPageSize) Then
+            Dim oReply As New JsonObject From {{"kind", "calendar#events"}, {"items", New JsonArray(listAll.Skip(iFirst).Take(kPageSize).Select(Function(e) e.DeepClone()).ToArray())}}
+            If (listAll.Count > iFirst + kPageSize) Then
                 oReply("nextPageToken") = CStr(iFirst + kPageSize)
             End If
             Return JsonReply(200, oReply)
