@@ -35,7 +35,7 @@ Module Program
     Private Const RESULT_DELETE_HOME_TALK_ERROR As Integer = 4
     Private Const RESULT_DELETE_AWAY_TALK_ERROR As Integer = 6
     Private Const RESULT_DELETE_TOKEN_ERROR As Integer = 7
-    Private Const RESULT_LOG__FILE_NOT_PROVIDED As Integer = 8
+    Private Const RESULT_LOG_FILE_NOT_PROVIDED As Integer = 8
 
     Private Const kTagAwayTalk As String = "PTS_AwayTalkEntry"
     Private Const kTagHomeTalk As String = "PTS_HomeTalkEntry"
@@ -217,7 +217,7 @@ Module Program
         UpdateErrorLogPath()
 
         If (m_logFile = "") Then
-            Return RESULT_LOG__FILE_NOT_PROVIDED
+            Return RESULT_LOG_FILE_NOT_PROVIDED
         End If
 
         SetupLogging()
