@@ -1378,11 +1378,11 @@ Module Program
         Dim bCircuitAssemblyConference As Boolean = GetXmlNodeAttrBoolean(pWeek, kCircuitAssemblyConference)
 
         'Determine if it is a BETHEL SPEAKER SERVICE TALK
-        Dim bBetheSpeakerServiceTalk As Boolean = GetXmlNodeAttrBoolean(pWeek, kBethelSpeakerServiceTalk)
+        Dim bBethelSpeakerServiceTalk As Boolean = GetXmlNodeAttrBoolean(pWeek, kBethelSpeakerServiceTalk)
 
         Dim bMemorial As Boolean = GetXmlNodeAttrBoolean(pWeek, kMemorial)
 
-        If (Not bSpecialEvent And Not bCircuitVisit And Not bCircuitVisitGroup And Not bRegionalConventionConference And Not bCircuitAssemblyConference And Not bBetheSpeakerServiceTalk And Not bMemorial) Then
+        If (Not bSpecialEvent And Not bCircuitVisit And Not bCircuitVisitGroup And Not bRegionalConventionConference And Not bCircuitAssemblyConference And Not bBethelSpeakerServiceTalk And Not bMemorial) Then
             Return True
         Else
             Return False
