@@ -204,8 +204,7 @@ Module Program
     ''' <returns></returns>
     Public Function Main() As Integer
 
-        Dim iReturnCode As Integer = RunAsync().Result
-        Return iReturnCode
+        Return RunAsync().Result
 
     End Function
 
@@ -356,12 +355,9 @@ Module Program
 
         Try
 
-            Dim strClientID2 As String = m_strClientID
-            Dim strClientSecret2 As String = m_strClientSecret
-
             Dim secrets As New ClientSecrets() With {
-                    .ClientId = strClientID2,
-                    .ClientSecret = strClientSecret2
+                    .ClientId = m_strClientID,
+                    .ClientSecret = m_strClientSecret
                 }
 
             Dim credential As UserCredential = Await GoogleWebAuthorizationBroker.AuthorizeAsync(
@@ -396,12 +392,9 @@ Module Program
 
         Try
 
-            Dim strClientID2 As String = m_strClientID
-            Dim strClientSecret2 As String = m_strClientSecret
-
             Dim secrets As New ClientSecrets() With {
-                    .ClientId = strClientID2,
-                    .ClientSecret = strClientSecret2
+                    .ClientId = m_strClientID,
+                    .ClientSecret = m_strClientSecret
                 }
 
             Dim credential As UserCredential = Await GoogleWebAuthorizationBroker.AuthorizeAsync(
