@@ -504,7 +504,7 @@ Module Program
 
             Catch e As Exception
 
-                Console.WriteLine("Error: {0}", e.Message.ToString())
+                Console.WriteLine("Error: {0}", e.Message)
                 m_logger.Error(e, "ExtractCalendarInformation")
 
             End Try
@@ -648,7 +648,7 @@ Module Program
 
         Catch e As Exception
 
-            Console.WriteLine("Error: {0}", e.Message.ToString())
+            Console.WriteLine("Error: {0}", e.Message)
             m_logger.Error(e, "AddEventsToCalendar")
 
         End Try
@@ -1097,7 +1097,7 @@ Module Program
 
         Catch ex As Exception
 
-            Console.WriteLine("Error: {0}", ex.Message.ToString())
+            Console.WriteLine("Error: {0}", ex.Message)
             m_logger.Error(ex, "AddEventToCalendar")
 
             bResult = False
@@ -1349,7 +1349,7 @@ Module Program
 
         Catch e As Exception
 
-            Console.WriteLine("Error: {0}", e.Message.ToString())
+            Console.WriteLine("Error: {0}", e.Message)
             m_logger.Error(e, "AddEventsToCalendarXML")
             bResult = False
 
@@ -1757,14 +1757,14 @@ Module Program
                                     strTimePrev = xmlTeach.Attributes(kTime).Value
                                     strVal = xmlTeach.SelectSingleNode("Names/Name[" & CStr(iClass + 1) & "]").InnerText
                                     If (strVal <> "") Then
-                                        AddToEventDetails(sEvent, "IDS_TPL_MWB_GOOGLE_DISCUSSION", sEventSettings.dictLabels, GetXmlNodeText(xmlTeach, kTheme), strTimePrev.ToString(), strVal, GetXmlNodeText(xmlTeach, "SourceMaterial"))
+                                        AddToEventDetails(sEvent, "IDS_TPL_MWB_GOOGLE_DISCUSSION", sEventSettings.dictLabels, GetXmlNodeText(xmlTeach, kTheme), strTimePrev, strVal, GetXmlNodeText(xmlTeach, "SourceMaterial"))
                                     End If
                                 End If
                                 If (Not IsNothing(xmlTeach2)) Then
                                     strTime2Prev = xmlTeach2.Attributes(kTime).Value
                                     strVal = xmlTeach2.SelectSingleNode("Names/Name[" & CStr(iClass + 1) & "]").InnerText
                                     If (strVal <> "") Then
-                                        AddToEventDetails(sEvent, "IDS_TPL_MWB_GOOGLE_DISCUSSION", sEventSettings.dictLabels, GetXmlNodeText(xmlTeach2, kTheme), strTime2Prev.ToString(), strVal, GetXmlNodeText(xmlTeach2, "SourceMaterial"))
+                                        AddToEventDetails(sEvent, "IDS_TPL_MWB_GOOGLE_DISCUSSION", sEventSettings.dictLabels, GetXmlNodeText(xmlTeach2, kTheme), strTime2Prev, strVal, GetXmlNodeText(xmlTeach2, "SourceMaterial"))
                                     End If
                                 End If
 
